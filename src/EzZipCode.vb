@@ -43,12 +43,13 @@ Public Class EzZipCode
     <Category("Appearance"), _
        DefaultValue(""), _
        Bindable(True)> _
-    Public Property ZipCode1() As Integer
+    Public Property ZipCode1() As String
         Get
             Return Page.Session("ZIP1")
         End Get
-        Set(ByVal Value As Integer)
+        Set(ByVal Value As String)
             Page.Session("ZIP1") = Value
+            vZIPCODE1 = Value
         End Set
     End Property
 
@@ -59,12 +60,13 @@ Public Class EzZipCode
     <Category("Appearance"), _
        DefaultValue(""), _
        Bindable(True)> _
-    Public Property ZipCode2() As Integer
+    Public Property ZipCode2() As String
         Get
             Return Page.Session("ZIP2")
         End Get
-        Set(ByVal Value As Integer)
+        Set(ByVal Value As String)
             Page.Session("ZIP2") = Value
+            vZIPCODE2 = Value
         End Set
     End Property
 
@@ -280,10 +282,12 @@ Public Class EzZipCode
                     ' several rows. A single row fills it in Render. When nothing matched, Render
                     ' reads it back from the form.
                     vADRS3 = ""
+                    RaiseEvent ButtonClicked(Me, EventArgs.Empty)
                 Case "ADRS3LB"
                     vADRS3 = Page.Request.Params("ADRS3LB")
                 Case "CLR"
                     Call Clear()
+                    RaiseEvent ButtonClicked(Me, EventArgs.Empty)
             End Select
         Catch ex As Exception
             Err.Raise(Err.Number, ex.Source, ex.ToString)
@@ -351,7 +355,7 @@ Public Class EzZipCode
 
     Public Sub Clear()
         ' Render reads nothing from the form on "SEL-B". The fields are unassigned unless
-        ' Address1-4 were set on this request, so they render empty. The "CLR" set by
+        ' ZipCode1-2 or Address1-4 were set on this request, so they render empty. The "CLR" set by
         ' RaisePostBackEvent is replaced here before Render sees it.
         strSTATUS = "SEL-B"
         Page.Session("ZIP1") = ""
