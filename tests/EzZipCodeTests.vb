@@ -8,8 +8,9 @@ Public Class EzZipCodeTests
         Me.site = site
     End Sub
 
+    ' The values of the form's fields, a missing one as "-".
     Private Shared Function Form(ByVal html As String) As String
-        Return String.Join("|", {"ZIP1", "ZIP2", "ADRS1", "ADRS2", "ADRS3", "ADRS4"}.Select(Function(name) SiteFixture.Field(html, name)))
+        Return String.Join("|", {"ZIP1", "ZIP2", "ADRS1", "ADRS2", "ADRS3", "ADRS4"}.Select(Function(name) If(SiteFixture.Field(html, name), "-")))
     End Function
 
     <Fact>
@@ -24,7 +25,7 @@ Public Class EzZipCodeTests
     Public Sub FillsTheAddressFromAZipCode()
         Assert.Equal("100|0001|東京都|千代田区|千代田|", Form(site.Post("Default.aspx", "SEL", "ZIP1=100", "ZIP2=0001")))
         Dim html As String = site.Post("Default.aspx", "SEL", "ZIP1=604", "ZIP2=8001")
-        Assert.Equal("604|8001|京都府|京都市中京区||", Form(html))
+        Assert.Equal("604|8001|京都府|京都市中京区|-|", Form(html))
         Assert.Contains("<option>生洲町</option>" & vbCrLf & "<option>石屋町</option>" & vbCrLf & "<option>材木町</option>", html)
     End Sub
 

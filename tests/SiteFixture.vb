@@ -11,10 +11,11 @@ Public Class SiteFixture
 
     Public Sub New()
         Dim here As String = AppDomain.CurrentDomain.BaseDirectory
-        FileIO.FileSystem.CopyDirectory(Path.Combine(here, "../../../../example"), Site)
+        Dim root As String = Path.GetFullPath(Path.Combine(here, "../../../.."))
+        FileIO.FileSystem.CopyDirectory(Path.Combine(root, "example"), Site)
         FileIO.FileSystem.CopyFile(Path.Combine(here, "Host.aspx"), Path.Combine(Site, "Host.aspx"))
         FileIO.FileSystem.CopyFile(GetType(SiteFixture).Assembly.Location, Path.Combine(Site, "bin/EzZipCode.Tests.dll"), True)
-        server = Process.Start("bash", """" & Path.Combine(here, "../../../../start") & """ 18080 """ & Site & """")
+        server = Process.Start("bash", """" & Path.Combine(root, "start") & """ 18080 """ & Site & """")
         Dim deadline As Date = Date.Now.AddMinutes(3)
         Do
             Try
