@@ -35,7 +35,7 @@ Friend Class AccessDatabase
             strCon = strCon & "Password='';"
 
             If strPWD <> "" Then
-                strCon = strCon & "MS Access;PWD=" & strPWD
+                strCon = strCon & "Jet OLEDB:Database Password=" & strPWD & ";"
             End If
             oCon.ConnectionString = strCon
 

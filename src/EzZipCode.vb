@@ -242,7 +242,7 @@ Public Class EzZipCode
                     Case 1
                         vADRS3 = tbl.Rows(0).Item("ADRS3")
                         strWK = strWK + "<tr class=""EzZIP_TR""><td class=""EzZIP_C1"">住所１</td><td class=""EzZIP_C2""><input type=""text"" style=""width: 95%;"" name=""ADRS3"" value=""" & HtmlText(vADRS3) & """></td></tr>" & vbCrLf
-                        strWK = strWK & "<script language='JavaScript'>document.getElementById('ADRS3').focus(); </script>"
+                        strWK = strWK & "<script language='JavaScript'>document.getElementsByName('ADRS3')[0].focus(); </script>"
                     ' Several districts. While Address 3 is empty they are listed, and picking one
                     ' posts back with 'ADRS3LB'. Once it has a value, a text box is shown.
                     Case Else

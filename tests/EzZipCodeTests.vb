@@ -67,7 +67,7 @@ Public Class EzZipCodeTests
     <Fact>
     Public Sub TellsPageCodeOfButtonClicks()
         Assert.Contains("clicks=1 ", site.Post("Host.aspx", "SEL", "ZIP1=100", "ZIP2=0001"))
-        Assert.Contains("clicks=1 ", site.Post("Host.aspx", "CLR"))
+        Assert.Contains("clicks=1 read=||||||EzZipCode Ver1.01<", site.Post("Host.aspx", "CLR"))
         Assert.Contains("clicks=0 ", site.Post("Host.aspx", "ADRS3LB", "ADRS3LB=石屋町"))
     End Sub
 
