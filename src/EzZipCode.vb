@@ -147,7 +147,6 @@ Public Class EzZipCode
         Dim strCrLf As String
         Dim strWK As String
         Dim i As Integer
-        Dim toushi
         Dim tbl As New DataTable
 
 
@@ -158,7 +157,6 @@ Public Class EzZipCode
 
             '初期ロード時の処理だけ
             If Page.Request.Params.Count = 0 Then
-                toushi = Page.Request.Params.Count
                 strRtnData = Me.ID
                 output.Write(strRtnData)
                 Exit Sub
