@@ -144,7 +144,6 @@ Public Class EzZipCode
 #Region "レンダリング処理"
 
     Protected Overloads Overrides Sub Render(ByVal output As HtmlTextWriter)
-        Dim strCrLf As String
         Dim strWK As String
         Dim i As Integer
         Dim tbl As New DataTable
@@ -152,7 +151,7 @@ Public Class EzZipCode
 
         Try
             'Web Controlのコード生成
-            strCrLf = Page.GetPostBackEventReference(Me, "A")
+            Page.GetPostBackEventReference(Me, "A")
 
 
             '初期ロード時の処理だけ
