@@ -293,21 +293,21 @@ Public Class EzZipCode
 
     '----------------------------------------------------------------------------
     Private Sub PostBack_SEL()
-        Dim cmd As AccessDatabase
+        Dim db As AccessDatabase
         Dim strWK As String
         Dim tbl As New DataTable
         Dim al As New ArrayList
 
         ' The file is resolved under the requesting page's folder. An empty password adds no
         ' password to the connection string.
-        cmd = New AccessDatabase(Page.MapPath("") & "\ezcont\data\ezzipcode.mdb", "")
+        db = New AccessDatabase(Page.MapPath("") & "\ezcont\data\ezzipcode.mdb", "")
         Try
             '郵便番号が入力された場合
             vZIPCODE1 = Page.Request.Params("ZIP1")
             vZIPCODE2 = Page.Request.Params("ZIP2")
             If vZIPCODE1 <> "" And vZIPCODE2 <> "" Then
                 strWK = "SELECT * FROM ZIPCODE WHERE ZIP1=? AND ZIP2=?"
-                tbl = cmd.ExecuteQuery(strWK, vZIPCODE1, vZIPCODE2)
+                tbl = db.ExecuteQuery(strWK, vZIPCODE1, vZIPCODE2)
                 ' Only the first row's prefecture and city are used. All matched rows go to the
                 ' session for the district choice.
                 If tbl.Rows.Count > 0 Then
@@ -327,7 +327,7 @@ Public Class EzZipCode
                 ' the single-match check below fails.
                 If vADRS1 <> "" And vADRS2 <> "" And vADRS3 <> "" Then
                     strWK = "SELECT * FROM ZIPCODE WHERE ADRS1=? AND ADRS2=? AND ADRS3=?"
-                    tbl = cmd.ExecuteQuery(strWK, vADRS1, vADRS2, vADRS3)
+                    tbl = db.ExecuteQuery(strWK, vADRS1, vADRS2, vADRS3)
                 End If
                 If tbl.Rows.Count = 1 Then
                     strSTATUS = "SEL-B"
