@@ -5,7 +5,8 @@
 Public Class SiteFixture
     Implements IDisposable
 
-    Private Const Address As String = "http://127.0.0.1:18080/"
+    Private Const Port As String = "18080"
+    Private Const Address As String = "http://127.0.0.1:" & Port & "/"
     Public ReadOnly Site As String = Path.Combine(Path.GetTempPath(), "ezzipcode-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly server As Process
 
@@ -15,7 +16,7 @@ Public Class SiteFixture
         FileIO.FileSystem.CopyDirectory(Path.Combine(root, "example"), Site)
         FileIO.FileSystem.CopyFile(Path.Combine(here, "Host.aspx"), Path.Combine(Site, "Host.aspx"))
         FileIO.FileSystem.CopyFile(GetType(SiteFixture).Assembly.Location, Path.Combine(Site, "bin/EzZipCode.Tests.dll"), True)
-        server = Process.Start("bash", """" & Path.Combine(root, "start") & """ 18080 """ & Site & """")
+        server = Process.Start("bash", """" & Path.Combine(root, "start") & """ " & Port & " """ & Site & """")
         Dim deadline As Date = Date.Now.AddMinutes(3)
         Do
             Try
